@@ -22,7 +22,7 @@ Class tv_l_Default
     Public phyPath As String
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        tvFile.Load(Me.Page.MapPath("\config\tvseries.xml"))
+        tvFile.Load(Me.Page.MapPath("/config/tvseries.xml"))
 
         Try
             ' A missing id makes ToString throw, and so does text that can't convert to Integer.
