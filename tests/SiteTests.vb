@@ -43,7 +43,9 @@ Public Class SiteTests
     <Theory>
     <InlineData("")>
     <InlineData("?id=abc")>
-    Public Sub MissingOrNonNumericIdGivesEmptyPage(query As String)
+    <InlineData("?id=1")>
+    <InlineData("?id=-1")>
+    Public Sub MissingNonNumericOrUnknownIdGivesEmptyPage(query As String)
         Dim page As String = GetText("http://localhost/tv/l/default.aspx" & query)
 
         Assert.DoesNotContain("<li>", page)

@@ -33,6 +33,12 @@ Class tv_l_Default
             Exit Sub
         End Try
 
+        ' An id with no media entry leaves the page empty in the same way.
+        If tvFile.SelectSingleNode("TvMediaLib").SelectNodes("media").Item(readId) Is Nothing Then
+            readId = -1
+            Exit Sub
+        End If
+
         mediaTitle = tvFile.SelectSingleNode("TvMediaLib").SelectNodes("media").Item(readId).SelectSingleNode("info").SelectSingleNode("title").InnerText
         imgPath = tvFile.SelectSingleNode("TvMediaLib").SelectNodes("media").Item(readId).SelectSingleNode("info").SelectSingleNode("img").InnerText.Replace("\", "/")
         tagInfo = tvFile.SelectSingleNode("TvMediaLib").SelectNodes("media").Item(readId).SelectSingleNode("info").SelectSingleNode("desc").InnerText
