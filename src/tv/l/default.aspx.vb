@@ -108,18 +108,18 @@ Class tv_l_Default
         For Each foundFile As String In My.Computer.FileSystem.GetFiles(phyPath + scanPath, FileIO.SearchOption.SearchTopLevelOnly, "*.*")
             ' If one file fails, only that file is left out of the list.
             Try
-                tmp = My.Computer.FileSystem.GetName(foundFile)
-                tmp2 = tmp
+                episodeLabel = My.Computer.FileSystem.GetName(foundFile)
+                fileName = episodeLabel
 
                 ' Playlist files in the season folder are not listed as episodes.
-                If tmp2.EndsWith(".m3u") Then
+                If fileName.EndsWith(".m3u") Then
                     Continue For
                 End If
 
                 ' Only the first match is used, and EP is tried before E. For example,
                 ' "S01EP03.mkv" gives "EP03", which becomes "第03集", and "S01E05" gives "第05集".
                 ' With no match, the full file name is shown.
-                regx = System.Text.RegularExpressions.Regex.Match(tmp, "EP[0-9]+|E[0-9]+|第[0-9]+集|C[0-9]+").Value
+                regx = System.Text.RegularExpressions.Regex.Match(episodeLabel, "EP[0-9]+|E[0-9]+|第[0-9]+集|C[0-9]+").Value
                 If (regx <> "") Then
                     If (Not regx.Contains("第")) And (Not regx.Contains("集")) Then
                         If regx.Contains("EP") Then
@@ -133,12 +133,11 @@ Class tv_l_Default
                         End If
                         regx = regx & "集"
                     End If
-                    tmp = regx
+                    episodeLabel = regx
                 End If
 
-                ' The href uses the real file name (tmp2), while the visible label is the episode
-                ' text (tmp).
-                tmpString += "<p><a href=""/access_res_tv/" + scanPath.Replace("\", "/") + "/" + tmp2 + """>[下载] </a>" + tmp + "</p>"
+                ' The href uses the real file name, while the visible label is the episode text.
+                tmpString += "<p><a href=""/access_res_tv/" + scanPath.Replace("\", "/") + "/" + fileName + """>[下载] </a>" + episodeLabel + "</p>"
 
                 ' This count is never reset, so it totals files across all seasons.
                 scanCount += 1
@@ -157,8 +156,8 @@ Class tv_l_Default
     Private fileList As String
 
     Private strFile As String
-    Private tmp As String
-    Private tmp2 As String
+    Private episodeLabel As String
+    Private fileName As String
     Private regx As String
 
     Public scanCount As Integer = 0
